@@ -1235,6 +1235,7 @@ Public Class Anagrafica
         ' SalvataggioDati copies the form's fields into the row; attachments, standard hours and
         ' enabled employees are written only when it succeeds.
         If ConfigurazioniSoftware.SalvataggioDati(Me, rowDaSalvare) Then
+          RowCommessa = rowDaSalvare
           '--- Salvataggio delle note allegato ---
           GestioneCommesse.SaveAllegati(Integer.Parse(txtCodice.Text), AllegatiList)
 
@@ -1281,7 +1282,7 @@ Public Class Anagrafica
           '--- Caricamento delle Descrizioni. ---
           With cmbCliente
             ' A client not yet in the list is added, so it autocompletes next time.
-            If .FindString(.Text.Trim) = ComboBox.NoMatches Then
+            If .FindString(.Text.Trim) = ListBox.NoMatches Then
               .Items.Add(.Text.Trim)
               .AutoCompleteSource = AutoCompleteSource.ListItems
             End If
