@@ -95,6 +95,8 @@ Public Class ReportConfig_New
     Dim rctPagina As Rectangle = e.MarginBounds
     Dim intEtichetta As Integer = rctPagina.Width \ 3
     Dim sngTop As Single = rctPagina.Top
+    '--- Mono stampa in punti (1/72") le coordinate in centesimi di pollice: si riporta la scala.
+    If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Not Documento.PrintController.IsPreview Then e.Graphics.ScaleTransform(0.72!, 0.72!)
     Do While intRiga < dtDetails.Rows.Count
       Dim collLinee As List(Of KeyValuePair(Of String, String)) = RigheDettaglio(dtDetails.Rows(intRiga))
       Dim collAltezze As New List(Of Single)

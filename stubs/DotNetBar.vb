@@ -20,7 +20,7 @@ Namespace DevComponents.DotNetBar
     Private _Border As eStyleBorderType
     Private _TextAlignment As eStyleTextAlignment
 
-    Friend Sub New(ByVal Border As eStyleBorderType, ByVal Applica As Action)
+    Friend Sub New(Border As eStyleBorderType, Applica As Action)
       _Border = Border
       _Applica = Applica
     End Sub
@@ -29,7 +29,7 @@ Namespace DevComponents.DotNetBar
       Get
         Return _Border
       End Get
-      Set(ByVal value As eStyleBorderType)
+      Set(value As eStyleBorderType)
         _Border = value
         _Applica()
       End Set
@@ -39,7 +39,7 @@ Namespace DevComponents.DotNetBar
       Get
         Return _TextAlignment
       End Get
-      Set(ByVal value As eStyleTextAlignment)
+      Set(value As eStyleTextAlignment)
         _TextAlignment = value
         _Applica()
       End Set

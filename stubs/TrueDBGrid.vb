@@ -46,9 +46,9 @@ Namespace C1.Win.C1TrueDBGrid
     Private _Sospeso As Integer
     Private _DueRighe As Boolean
 
-    Public Event ButtonClick(ByVal sender As Object, ByVal e As ColEventArgs)
-    Public Event BeforeColUpdate(ByVal sender As Object, ByVal e As BeforeColUpdateEventArgs)
-    Public Event FetchCellStyle(ByVal sender As Object, ByVal e As FetchCellStyleEventArgs)
+    Public Event ButtonClick(sender As Object, e As ColEventArgs)
+    Public Event BeforeColUpdate(sender As Object, e As BeforeColUpdateEventArgs)
+    Public Event FetchCellStyle(sender As Object, e As FetchCellStyleEventArgs)
 
     Public Sub New()
       Columns = New C1DataColumnCollection(Me)
@@ -65,10 +65,9 @@ Namespace C1.Win.C1TrueDBGrid
         .MultiSelect = False
         .RowHeadersWidth = 20
         .ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
-        .ColumnHeadersDefaultCellStyle.WrapMode = DataGridViewTriState.True
         AddHandler .CellFormatting, AddressOf Vista_CellFormatting
         AddHandler .CellValidating, AddressOf Vista_CellValidating
-        AddHandler .CurrentCellDirtyStateChanged, AddressOf Vista_CurrentCellDirtyStateChanged
+        AddHandler .CellContentClick, AddressOf Vista_CellContentClick
         AddHandler .CellClick, AddressOf Vista_CellClick
         AddHandler .CellPainting, AddressOf Vista_CellPainting
         AddHandler .DataError, AddressOf Vista_DataError
@@ -80,7 +79,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return Vista.AllowUserToAddRows
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         Vista.AllowUserToAddRows = value
       End Set
     End Property
@@ -89,7 +88,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return Vista.AllowUserToDeleteRows
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         Vista.AllowUserToDeleteRows = value
       End Set
     End Property
@@ -98,7 +97,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return Vista.AllowUserToOrderColumns
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         Vista.AllowUserToOrderColumns = value
       End Set
     End Property
@@ -107,7 +106,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _AllowSort
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         _AllowSort = value
         Cambiato()
       End Set
@@ -116,7 +115,7 @@ Namespace C1.Win.C1TrueDBGrid
     ''' <summary>
     ''' Binds a DataTable or DataView (member is not used) and builds the view.
     ''' </summary>
-    Public Sub SetDataBinding(ByVal source As Object, ByVal member As String, ByVal holdFields As Boolean)
+    Public Sub SetDataBinding(source As Object, member As String, holdFields As Boolean)
       _DataSource = source
       Vista.DataSource = source
       Ricostruisci()
@@ -125,13 +124,13 @@ Namespace C1.Win.C1TrueDBGrid
     ''' <summary>
     ''' Value of column col in row row of the bound rows (DBNull when null).
     ''' </summary>
-    Default Public ReadOnly Property Item(ByVal row As Integer, ByVal col As Integer) As Object
+    Default Public ReadOnly Property Item(row As Integer, col As Integer) As Object
       Get
         Return Righe()(row)(Columns(col).DataField)
       End Get
     End Property
 
-    Public Sub InsertHorizontalSplit(ByVal index As Integer)
+    Public Sub InsertHorizontalSplit(index As Integer)
       _ListaSplit.Insert(index, New Split(Me))
       Cambiato()
     End Sub
@@ -157,12 +156,12 @@ Namespace C1.Win.C1TrueDBGrid
       Return DirectCast(DataSource, DataView)
     End Function
 
-    Private Function TipoDato(ByVal col As C1DataColumn) As Type
+    Private Function TipoDato(col As C1DataColumn) As Type
       If DataSource Is Nothing OrElse Not Righe().Table.Columns.Contains(col.DataField) Then Return GetType(String)
       Return Righe().Table.Columns(col.DataField).DataType
     End Function
 
-    Private Function Display(ByVal indice As Integer) As C1DisplayColumn
+    Private Function Display(indice As Integer) As C1DisplayColumn
       Return DirectCast(Vista.Columns(indice).Tag, C1DisplayColumn)
     End Function
 
@@ -215,29 +214,23 @@ Namespace C1.Win.C1TrueDBGrid
       End With
     End Sub
 
-    Private Shared Function Allineamento(ByVal valore As AlignHorzEnum, ByVal tipo As Type) As DataGridViewContentAlignment
-      Select Case valore
-        Case AlignHorzEnum.Near
-          Return DataGridViewContentAlignment.MiddleLeft
-        Case AlignHorzEnum.Center
-          Return DataGridViewContentAlignment.MiddleCenter
-        Case AlignHorzEnum.Far
-          Return DataGridViewContentAlignment.MiddleRight
-      End Select
-      Return If(tipo.IsPrimitive OrElse tipo Is GetType(Decimal), DataGridViewContentAlignment.MiddleRight, DataGridViewContentAlignment.MiddleLeft)
+    Private Shared Function Allineamento(valore As AlignHorzEnum, tipo As Type) As DataGridViewContentAlignment
+      Dim bNumero As Boolean = (tipo.IsPrimitive AndAlso tipo IsNot GetType(Boolean)) OrElse tipo Is GetType(Decimal)
+      Return {If(bNumero, DataGridViewContentAlignment.MiddleRight, DataGridViewContentAlignment.MiddleLeft), DataGridViewContentAlignment.MiddleLeft,
+        DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleRight}(valore)
     End Function
 
     ''' <summary>
     ''' Raises BeforeColUpdate for the edit of a view column; False when a handler cancels it.
     ''' </summary>
-    Private Function PrimaDiAggiornare(ByVal indice As Integer) As Boolean
+    Private Function PrimaDiAggiornare(indice As Integer) As Boolean
       Dim d As C1DisplayColumn = Display(indice)
       Dim e As New BeforeColUpdateEventArgs(Columns.IndexOf(d.DataColumn), d)
       RaiseEvent BeforeColUpdate(Me, e)
       Return Not e.Cancel
     End Function
 
-    Private Sub Vista_CellFormatting(ByVal sender As Object, ByVal e As DataGridViewCellFormattingEventArgs)
+    Private Sub Vista_CellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs)
       If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
       Dim d As C1DisplayColumn = Display(e.ColumnIndex)
       With d.DataColumn.ValueItems
@@ -265,7 +258,7 @@ Namespace C1.Win.C1TrueDBGrid
     ''' once after its toggle); a cancel puts the old value back once the edit is over, as Mono
     ''' can't cancel an edit while validating.
     ''' </summary>
-    Private Sub Vista_CellValidating(ByVal sender As Object, ByVal e As DataGridViewCellValidatingEventArgs)
+    Private Sub Vista_CellValidating(sender As Object, e As DataGridViewCellValidatingEventArgs)
       If Not Vista.IsCurrentCellInEditMode OrElse Equals(e.FormattedValue, Vista(e.ColumnIndex, e.RowIndex).FormattedValue) Then Return
       If PrimaDiAggiornare(e.ColumnIndex) Then Return
       Dim cella As DataGridViewCell = Vista(e.ColumnIndex, e.RowIndex)
@@ -274,22 +267,17 @@ Namespace C1.Win.C1TrueDBGrid
     End Sub
 
     ''' <summary>
-    ''' A check box toggle is committed at once (where the view tells its change before validating).
+    ''' A check box toggle is committed at once.
     ''' </summary>
-    Private Sub Vista_CurrentCellDirtyStateChanged(ByVal sender As Object, ByVal e As EventArgs)
-      If Not Vista.IsCurrentCellDirty OrElse Not TypeOf Vista.CurrentCell Is DataGridViewCheckBoxCell Then Return
-      If PrimaDiAggiornare(Vista.CurrentCell.ColumnIndex) Then
-        Vista.CommitEdit(DataGridViewDataErrorContexts.Commit)
-      Else
-        Vista.CancelEdit()
-      End If
+    Private Sub Vista_CellContentClick(sender As Object, e As DataGridViewCellEventArgs)
+      If TypeOf Vista.CurrentCell Is DataGridViewCheckBoxCell Then Vista.EndEdit()
     End Sub
 
     ''' <summary>
     ''' A click on a button cell raises ButtonClick once the click is over, so that handlers may
     ''' change the rows or open dialogs.
     ''' </summary>
-    Private Sub Vista_CellClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
+    Private Sub Vista_CellClick(sender As Object, e As DataGridViewCellEventArgs)
       If e.RowIndex < 0 OrElse e.ColumnIndex < 0 OrElse Not Display(e.ColumnIndex).Button Then Return
       Dim d As C1DisplayColumn = Display(e.ColumnIndex)
       BeginInvoke(New Action(Sub() RaiseEvent ButtonClick(Me, New ColEventArgs(Columns.IndexOf(d.DataColumn), d))))
@@ -299,7 +287,7 @@ Namespace C1.Win.C1TrueDBGrid
     ''' With split captions a header is two bands: the split caption across all the columns of
     ''' the split, and the column caption below it.
     ''' </summary>
-    Private Sub Vista_CellPainting(ByVal sender As Object, ByVal e As DataGridViewCellPaintingEventArgs)
+    Private Sub Vista_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs)
       If e.RowIndex <> -1 OrElse e.ColumnIndex < 0 OrElse Not _DueRighe Then Return
       Dim s As Split = Display(e.ColumnIndex).Padre
       Dim intX As Integer = e.CellBounds.X
@@ -326,7 +314,7 @@ Namespace C1.Win.C1TrueDBGrid
       e.Handled = True
     End Sub
 
-    Private Sub Vista_DataError(ByVal sender As Object, ByVal e As DataGridViewDataErrorEventArgs)
+    Private Sub Vista_DataError(sender As Object, e As DataGridViewDataErrorEventArgs)
       e.ThrowException = False
     End Sub
   End Class
@@ -336,11 +324,11 @@ Namespace C1.Win.C1TrueDBGrid
 
     Private ReadOnly _Griglia As C1TrueDBGrid
 
-    Friend Sub New(ByVal griglia As C1TrueDBGrid)
+    Friend Sub New(griglia As C1TrueDBGrid)
       _Griglia = griglia
     End Sub
 
-    Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As C1DataColumn)
+    Protected Overrides Sub InsertItem(index As Integer, item As C1DataColumn)
       item.Griglia = _Griglia
       MyBase.InsertItem(index, item)
       _Griglia.Cambiato()
@@ -350,7 +338,7 @@ Namespace C1.Win.C1TrueDBGrid
   Public Class SplitCollection
     Inherits ObjectModel.ReadOnlyCollection(Of Split)
 
-    Friend Sub New(ByVal lista As List(Of Split))
+    Friend Sub New(lista As List(Of Split))
       MyBase.New(lista)
     End Sub
   End Class
@@ -375,7 +363,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _DataField
       End Get
-      Set(ByVal value As String)
+      Set(value As String)
         _DataField = value
         Cambia()
       End Set
@@ -385,7 +373,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Caption
       End Get
-      Set(ByVal value As String)
+      Set(value As String)
         _Caption = value
         Cambia()
       End Set
@@ -395,7 +383,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _NumberFormat
       End Get
-      Set(ByVal value As String)
+      Set(value As String)
         _NumberFormat = value
         Cambia()
       End Set
@@ -427,7 +415,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Translate
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         _Translate = value
         Avvisa()
       End Set
@@ -437,7 +425,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Presentation
       End Get
-      Set(ByVal value As PresentationEnum)
+      Set(value As PresentationEnum)
         _Presentation = value
         Avvisa()
       End Set
@@ -462,7 +450,7 @@ Namespace C1.Win.C1TrueDBGrid
     Public ReadOnly Property CaptionStyle As New Style
     Public ReadOnly Property HScrollBar As New ScrollBarSettings
 
-    Friend Sub New(ByVal griglia As C1TrueDBGrid)
+    Friend Sub New(griglia As C1TrueDBGrid)
       Me.Griglia = griglia
       CaptionStyle.Avvisa = AddressOf griglia.Cambiato
     End Sub
@@ -471,7 +459,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Caption
       End Get
-      Set(ByVal value As String)
+      Set(value As String)
         _Caption = value
         Griglia.Cambiato()
       End Set
@@ -481,7 +469,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _MarqueeStyle
       End Get
-      Set(ByVal value As MarqueeEnum)
+      Set(value As MarqueeEnum)
         _MarqueeStyle = value
         Griglia.Cambiato()
       End Set
@@ -490,14 +478,14 @@ Namespace C1.Win.C1TrueDBGrid
     ''' <summary>
     ''' Display settings of a data column in this split (made on first use, visible by default).
     ''' </summary>
-    Public ReadOnly Property DisplayColumns(ByVal col As C1DataColumn) As C1DisplayColumn
+    Public ReadOnly Property DisplayColumns(col As C1DataColumn) As C1DisplayColumn
       Get
         If Not _Colonne.ContainsKey(col) Then _Colonne(col) = New C1DisplayColumn(Me, col)
         Return _Colonne(col)
       End Get
     End Property
 
-    Public ReadOnly Property DisplayColumns(ByVal index As Integer) As C1DisplayColumn
+    Public ReadOnly Property DisplayColumns(index As Integer) As C1DisplayColumn
       Get
         Return DisplayColumns(Griglia.Columns(index))
       End Get
@@ -515,7 +503,7 @@ Namespace C1.Win.C1TrueDBGrid
     Public ReadOnly Property Style As New Style
     Public Property FetchStyle As Boolean
 
-    Friend Sub New(ByVal s As Split, ByVal col As C1DataColumn)
+    Friend Sub New(s As Split, col As C1DataColumn)
       Padre = s
       DataColumn = col
       Style.Avvisa = AddressOf s.Griglia.Cambiato
@@ -525,7 +513,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Visible
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         _Visible = value
         Padre.Griglia.Cambiato()
       End Set
@@ -535,7 +523,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Width
       End Get
-      Set(ByVal value As Integer)
+      Set(value As Integer)
         _Width = value
         Padre.Griglia.Cambiato()
       End Set
@@ -545,7 +533,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Locked
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         _Locked = value
         Padre.Griglia.Cambiato()
       End Set
@@ -555,7 +543,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Button
       End Get
-      Set(ByVal value As Boolean)
+      Set(value As Boolean)
         _Button = value
         Padre.Griglia.Cambiato()
       End Set
@@ -573,7 +561,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _HorizontalAlignment
       End Get
-      Set(ByVal value As AlignHorzEnum)
+      Set(value As AlignHorzEnum)
         _HorizontalAlignment = value
         If Avvisa IsNot Nothing Then Avvisa()
       End Set
@@ -588,7 +576,7 @@ Namespace C1.Win.C1TrueDBGrid
       Get
         Return _Style
       End Get
-      Set(ByVal value As ScrollBarStyleEnum)
+      Set(value As ScrollBarStyleEnum)
         _Style = value
         If Avvisa IsNot Nothing Then Avvisa()
       End Set
@@ -601,7 +589,7 @@ Namespace C1.Win.C1TrueDBGrid
     Public ReadOnly Property ColIndex As Integer
     Public ReadOnly Property Column As C1DisplayColumn
 
-    Public Sub New(ByVal colIndex As Integer, ByVal column As C1DisplayColumn)
+    Public Sub New(colIndex As Integer, column As C1DisplayColumn)
       Me.ColIndex = colIndex
       Me.Column = column
     End Sub
@@ -612,7 +600,7 @@ Namespace C1.Win.C1TrueDBGrid
 
     Public Property Cancel As Boolean
 
-    Public Sub New(ByVal colIndex As Integer, ByVal column As C1DisplayColumn)
+    Public Sub New(colIndex As Integer, column As C1DisplayColumn)
       MyBase.New(colIndex, column)
     End Sub
   End Class
@@ -624,7 +612,7 @@ Namespace C1.Win.C1TrueDBGrid
     Public ReadOnly Property Col As Integer
     Public ReadOnly Property CellStyle As Style
 
-    Public Sub New(ByVal row As Integer, ByVal col As Integer, ByVal cellStyle As Style)
+    Public Sub New(row As Integer, col As Integer, cellStyle As Style)
       Me.Row = row
       Me.Col = col
       Me.CellStyle = cellStyle
