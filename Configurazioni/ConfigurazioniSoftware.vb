@@ -40,9 +40,13 @@ Public Class ConfigurazioniSoftware
       collGiorni.Add("K" & intGiorno, Char.ToUpper(strGiorno(0)) & strGiorno.Substring(1))
     Next
 
-    '--- Immagini: segnaposto vuoti per la toolbar, caselle di spunta disegnate per ON e OFF.
+    '--- Immagini: segnaposto vuoti (una cornice) per la toolbar, caselle di spunta disegnate per ON e OFF.
+    Dim bmpVuota As New Bitmap(16, 16)
+    Using g As Graphics = Graphics.FromImage(bmpVuota)
+      g.DrawRectangle(Pens.Gray, 0, 0, 15, 15)
+    End Using
     For Each strChiave As String In "HELP NUOVO SALVA ABBANDONA ELIMINA PRIMO PRECEDENTE SUCCESSIVO ULTIMO TROVA VIDEO STAMPA ATTACH APRI".Split(" "c)
-      imlStandard.Images.Add(strChiave, New Bitmap(16, 16))
+      imlStandard.Images.Add(strChiave, bmpVuota)
     Next
     For Each strChiave As String In New String() {"ON", "OFF"}
       Dim bmpCheck As New Bitmap(16, 16)
@@ -138,6 +142,10 @@ Public Class ConfigurazioniSoftware
         Next
       ElseIf TypeOf ctl Is MyDataGrid Then
         CType(ctl, MyDataGrid).ApplicaColonne(Me)
+      ElseIf TypeOf ctl Is MyTreeViewCheck Then
+        For Each nodo As TreeNode In CType(ctl, MyTreeViewCheck).Nodes
+          ctl.Width = Math.Max(ctl.Width, TextRenderer.MeasureText(nodo.Text, ctl.Font).Width + 60)
+        Next
       ElseIf Proprieta(ctl, "IndiceDescrizione") > 0 Then
         ctl.Text = DescrizioniInLingua(Proprieta(ctl, "IndiceDescrizione"))
         If ctl.AutoSize Then ctl.Size = ctl.PreferredSize

@@ -330,7 +330,7 @@ Public MustInherit Class MyDataGridColumn
   Public Property IndiceDescrizione As Integer
   Public Property Visibile As Boolean = True
   Public Property Locked As Boolean
-  Public Property Width As Integer = 60
+  Public Property Width As Integer = 90
   Public Property Split As Integer
 
   Friend Overridable ReadOnly Property Pulsante As Boolean
@@ -409,7 +409,7 @@ End Class
 Public Class MyToolBar
   Inherits ToolBar
 
-  Public ReadOnly Property ToolTip As New Label With {.AutoSize = False, .Width = 250, .TextAlign = ContentAlignment.MiddleRight, .BackColor = Color.Transparent}
+  Public ReadOnly Property ToolTip As New Label With {.AutoSize = False, .Width = 250, .TextAlign = ContentAlignment.MiddleLeft, .BackColor = Color.Transparent}
 
   Public Sub New()
     Appearance = ToolBarAppearance.Flat

@@ -872,6 +872,8 @@ Public Class Anagrafica
   ''' grid is built for a new job and totals and attachments stay empty.
   ''' </summary>
   Private Sub ShowData()
+    ' A stored job is shown with its code locked; NUOVO unlocks it afterwards.
+    txtCodice.Enabled = False
     '-------------------------------------------------------------------
     '--- Aggiornamento del DataStrid contenente ordinati alfabeticamente, i dipendenti
     '--- con orari standard presenti in prima posizione.
@@ -1219,6 +1221,7 @@ Public Class Anagrafica
             If objCommessa.Codice > 0 Then
               MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(176) & Environment.NewLine & objCommessa.Descrizione & Environment.NewLine & ConfigurazioniSoftware.DescrizioniInLingua(177) _
                             , ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
+              Cursor = Cursors.Default
               Exit Sub
             End If
           End If
@@ -1344,6 +1347,7 @@ Public Class Anagrafica
           ' code; the form is then left blank rather than moved to another job.
           GestioneCommesse.dtArchivio.Rows.Remove(RowCommessa)
           GestioneCommesse.SaveTable()
+          cmbCommesseMuovi.DataSource = GestioneCommesse.Load("", False, False, Date.MinValue, False)
 
           '--- Cancellazione degli allegati associati a questa mascehra di commessa. ---
           GestioneCommesse.DeleteAllegati(Integer.Parse(txtCodice.Text))

@@ -9,6 +9,7 @@ Public Module Aiuti
   Private ReadOnly collAzioni As New Queue(Of Action(Of Form))
   Private ReadOnly collViste As New HashSet(Of Form)
   Private tmrUtente As Timer
+  Private intAttesa As Integer
 
   ''' <summary>
   ''' A data folder with three employees (one gone), three schedules, recorded hours and, unless
@@ -31,6 +32,13 @@ Public Module Aiuti
     Return strCartella
   End Function
 
+  ''' <summary>
+  ''' An archive file of the folder as the program stores it.
+  ''' </summary>
+  Public Function Archivio(ByVal Cartella As String, ByVal NomeFile As String) As DataTable
+    Return New ConfigurazioniSoftware(Cartella).LeggiArchivio(NomeFile)
+  End Function
+
   Private Function Tabella(ByVal Colonne As String, ByVal ParamArray Righe As Object()()) As DataTable
     Dim dt As New DataTable
     For Each strColonna As String In Colonne.Split(","c)
@@ -48,7 +56,6 @@ Public Module Aiuti
   ''' by what the test queued with Poi.
   ''' </summary>
   Public Function Apri(ByVal Cartella As String, Optional ByVal Ricerca As Boolean = False) As Commesse.Anagrafica
-    collAzioni.Clear()
     If tmrUtente Is Nothing Then
       tmrUtente = New Timer With {.Interval = 100}
       AddHandler tmrUtente.Tick, AddressOf Utente
@@ -78,14 +85,25 @@ Public Module Aiuti
         End Sub)
   End Sub
 
+  ''' <summary>
+  ''' Hands the next new dialog to the queued action; one that nothing waits for is closed after
+  ''' a few seconds, so that a failing test doesn't hang.
+  ''' </summary>
   Private Sub Utente(ByVal sender As Object, ByVal e As EventArgs)
-    If collAzioni.Count = 0 Then Return
     For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList
-      If frm.Visible AndAlso collViste.Add(frm) Then
-        collAzioni.Dequeue()(frm)
-        Return
+      If frm.Visible AndAlso Not collViste.Contains(frm) Then
+        If collAzioni.Count = 0 Then
+          intAttesa += 1
+          If intAttesa > 50 Then frm.Close()
+          Return
+        End If
+        collViste.Add(frm)
+        Dim objAzione As Action(Of Form) = collAzioni.Dequeue()
+        frm.BeginInvoke(Sub() objAzione(frm))
+        Exit For
       End If
     Next
+    intAttesa = 0
   End Sub
 
   ''' <summary>
@@ -97,7 +115,9 @@ Public Module Aiuti
       Application.DoEvents()
       Threading.Thread.Sleep(20)
     Loop
-    Application.DoEvents()
+    For i As Integer = 1 To 5
+      Application.DoEvents()
+    Next
   End Sub
 
   Public Function Campo(Of T)(ByVal Oggetto As Object, ByVal Nome As String) As T
@@ -118,6 +138,13 @@ Public Module Aiuti
     Dim tlb As ToolBar = frm.Controls.OfType(Of ToolBar).First
     Chiama(tlb, GetType(ToolBar), "OnButtonClick", New ToolBarButtonClickEventArgs(tlb.Buttons.Cast(Of ToolBarButton).First(Function(b) Funzione.Equals(b.Tag))))
     Attendi()
+  End Sub
+
+  ''' <summary>
+  ''' A click on a button of a dialog, by its field name.
+  ''' </summary>
+  Public Sub Bottone(ByVal frm As Form, ByVal Nome As String)
+    Campo(Of Button)(frm, Nome).PerformClick()
   End Sub
 
   Public Sub Tasto(ByVal frm As Form, ByVal Tasto As Keys)
@@ -145,6 +172,7 @@ Public Module Aiuti
       frm.Dispose()
     Next
     collViste.Clear()
+    collAzioni.Clear()
   End Sub
 
 End Module
