@@ -255,16 +255,21 @@ Public Class OrariConfigurazione
   ''' Every schedule by code (blank colours keep the defaults).
   ''' </summary>
   Public Function Load(s As String, b1 As Boolean, b2 As Boolean, b3 As Boolean, b4 As Boolean) As List(Of OrarioConfigurazioneClass)
+    Return New List(Of OrarioConfigurazioneClass)(Orari)
+  End Function
+
+  Private Function Orari() As List(Of OrarioConfigurazioneClass)
     If _Orari Is Nothing Then _Orari = Elenco(Of OrarioConfigurazioneClass)(LeggiTabella(ConfigurazioniSoftware, "OrariConfigurazione.xml",
       "Codice Int32, Descrizione String, HasGiorniDefinition Boolean, HasDefault Boolean, ColoreTesto String, ColoreSfondo String"), "", "Codice")
-    Return New List(Of OrarioConfigurazioneClass)(_Orari)
+    Return _Orari
   End Function
 
   ''' <summary>
-  ''' The schedule with that code; an empty one (Codice 0) when none.
+  ''' The schedule with that code; an empty one (Codice 0) when none. Searches the list read once,
+  ''' without copying it: the totals grid asks for every cell it paints.
   ''' </summary>
   Public Function GetOrarioConfigura_ByID(Codice As Integer) As OrarioConfigurazioneClass
-    Return If(Load("", False, False, False, False).Find(Function(o) o.Codice = Codice), New OrarioConfigurazioneClass)
+    Return If(Orari.Find(Function(o) o.Codice = Codice), New OrarioConfigurazioneClass)
   End Function
 
   Public Function OrariConfigura_List(Codice As Integer) As OrarioConfigurazioneClass
