@@ -484,6 +484,7 @@ Public Class Anagrafica
   Private Sub Anagrafica_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Disposed
     '--- Chiusura della classe di gestione dell'archivio.
     GestioneCommesse.dtArchivio.Dispose()
+    If BackgroundImage IsNot Nothing Then BackgroundImage.Dispose()
   End Sub
 
   Private Sub btnAnnulla_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -808,8 +809,9 @@ Public Class Anagrafica
       frmRiga.Descrizione = gridDipendenti_colDipendenteDescrizione.Text & " - " & txtDescrizione.Text
 
       ' The grid's view is filtered to the current employee's id so that item 0 is that employee's
-      ' row. The filter is cleared afterwards on the same view, which also drops any team filter.
+      ' row. The team filter in force is put back afterwards on the same view.
       Dim dvView As DataView = gridDipendenti.DataSource
+      Dim strFiltroSquadra As String = dvView.RowFilter
       dvView.RowFilter = "DipendenteID = " & gridDipendenti_colDipendenteID.Text
       frmRiga.StandardScheduleEntries = dvView.Item(0).Item("OrariStandard")
 
@@ -851,8 +853,9 @@ Public Class Anagrafica
         dvView.Item(0).Item("HasChanged") = True
         bModifica = True
       End If
-      dvView.RowFilter = String.Empty
+      dvView.RowFilter = strFiltroSquadra
 
+      frmRiga.Dispose()
       frmRiga = Nothing
 
       gridDipendenti.Visible = True
@@ -1285,7 +1288,7 @@ Public Class Anagrafica
           '--- Caricamento delle Descrizioni. ---
           With cmbCliente
             ' A client not yet in the list is added, so it autocompletes next time.
-            If .FindString(.Text.Trim) = ListBox.NoMatches Then
+            If .FindStringExact(.Text.Trim) = ListBox.NoMatches Then
               .Items.Add(.Text.Trim)
               .AutoCompleteSource = AutoCompleteSource.ListItems
             End If
@@ -1304,8 +1307,12 @@ Public Class Anagrafica
           cmbCommesseMuovi.Text = txtCodice.Text
 
           '--- Salvataggio definitivo delle modifiche.
+          txtCodice.Enabled = False
+        ElseIf rowDaSalvare IsNot RowCommessa Then
+          ' A new row that SalvataggioDati could not fill is dropped before the table is written,
+          ' and the code box stays open.
+          GestioneCommesse.dtArchivio.Rows.Remove(rowDaSalvare)
         End If
-        ' The table is written to disk even when SalvataggioDati did not succeed.
         GestioneCommesse.SaveTable()
 
         ' Restores the blank end-date display for an open job after the substitution made before
@@ -1318,7 +1325,6 @@ Public Class Anagrafica
           End With
         End If
         '-------------------------------------------------------------------
-        txtCodice.Enabled = False
         Cursor = Cursors.Default
 
       Case "ABBANDONA"
@@ -1340,7 +1346,7 @@ Public Class Anagrafica
 
       Case "ELIMINA"
         '--- Cancellazione del file di commessa.
-        If txtCodice.Text.Trim.Length > 0 AndAlso MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(174) & Environment.NewLine & txtDescrizione.Text.Trim & " ?" _
+        If txtCodice.Text.Trim.Length > 0 AndAlso Not txtCodice.Enabled AndAlso MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(174) & Environment.NewLine & txtDescrizione.Text.Trim & " ?" _
                 , ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) <> DialogResult.No Then
           Cursor = Cursors.WaitCursor
           ' The archive row is removed and the table saved before the attachments are deleted by

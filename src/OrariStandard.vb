@@ -223,10 +223,11 @@ Partial Public Class OrariStandard
 				End With
 			End If
 		Next
-		' Only the two day columns exist, so no slot qualified. Close is called, but Load does not
-		' return here, so the layout below is still built.
+		' Only the two day columns exist, so no slot qualified: the form is closed and no layout
+		' is built.
 		If dtGestione.Columns.Count = 2 Then
 			Me.Close()
+			Exit Sub
 		End If
 		With gridGestione
 			.AllowAddNew = False
@@ -297,6 +298,7 @@ Partial Public Class OrariStandard
 		' The table is not a control, so the form's disposal does not reach it and it is released
 		' here.
 		dtGestione.Dispose()
+		If Me.BackgroundImage IsNot Nothing Then Me.BackgroundImage.Dispose()
 	End Sub
 	Private Sub ConfiguraOggetti()
 		' Standard sizing runs first. The widths and positions set below override it.

@@ -102,6 +102,21 @@ Public Class AnagraficaTest
   End Sub
 
   <Fact>
+  Public Sub Salva_NonRiuscito_NessunaRigaNuovaECodiceAperto()
+    ' An archive without the Note column can't take the form's fields.
+    Dim dt As DataTable = Archivio(strCartella, "Commesse.xml")
+    dt.Columns.Remove("Note")
+    Call New ConfigurazioniSoftware(strCartella).SalvaArchivio(dt, "Commesse.xml")
+    Dim frm As Commesse.Anagrafica = Apri(strCartella)
+    Premi(frm, "NUOVO")
+    Campo(Of MyTextBox)(frm, "txtDescrizione").Text = "Galleria"
+    Rispondi(DialogResult.OK)
+    Premi(frm, "SALVA")
+    Assert.Equal(2, Archivio(strCartella, "Commesse.xml").Rows.Count)
+    Assert.True(Campo(Of MyNumericBox)(frm, "txtCodice").Enabled)
+  End Sub
+
+  <Fact>
   Public Sub Abbandona_RimostraLaCommessaRegistrata()
     Dim frm As Commesse.Anagrafica = Apri(strCartella)
     Campo(Of MyTextBox)(frm, "txtDescrizione").Text = "Cambiata"
@@ -126,6 +141,17 @@ Public Class AnagraficaTest
     Assert.Equal("", Testo(frm, "txtCodice"))
     Premi(frm, "PRIMO")
     Assert.Equal("Strada", Testo(frm, "txtDescrizione"))
+    ' A new job is deleted only once stored, and then that job alone.
+    Premi(frm, "NUOVO")
+    Campo(Of MyNumericBox)(frm, "txtCodice").Text = "9"
+    Premi(frm, "ELIMINA")
+    Assert.NotNull(Riga(2))
+    Campo(Of MyTextBox)(frm, "txtDescrizione").Text = "Galleria"
+    Premi(frm, "SALVA")
+    Rispondi(DialogResult.Yes)
+    Premi(frm, "ELIMINA")
+    Assert.Null(Riga(9))
+    Assert.NotNull(Riga(2))
   End Sub
 
   <Fact>
