@@ -1242,6 +1242,7 @@ Public Class Anagrafica
         ' enabled employees are written only when it succeeds.
         If ConfigurazioniSoftware.SalvataggioDati(Me, rowDaSalvare) Then
           RowCommessa = rowDaSalvare
+          txtCodice.Enabled = False
           '--- Salvataggio delle note allegato ---
           GestioneCommesse.SaveAllegati(Integer.Parse(txtCodice.Text), AllegatiList)
 
@@ -1307,7 +1308,6 @@ Public Class Anagrafica
           cmbCommesseMuovi.Text = txtCodice.Text
 
           '--- Salvataggio definitivo delle modifiche.
-          txtCodice.Enabled = False
         ElseIf rowDaSalvare IsNot RowCommessa Then
           ' A new row that SalvataggioDati could not fill is dropped before the table is written,
           ' and the code box stays open.
