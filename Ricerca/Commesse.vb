@@ -73,9 +73,9 @@ Public Class Commesse
     dvRicerca = New DataView(dtRicerca) With {.Sort = "Descrizione"}
     gridCommesse.SetDataBinding(dvRicerca, String.Empty, True)
 
-    btnOK.IndiceDescrizione = 17
+    btnOK.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
     Controls.Add(btnOK)
-    btnAnnulla.IndiceDescrizione = 9
+    btnAnnulla.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
     Controls.Add(btnAnnulla)
 
     ConfiguraOggetti()

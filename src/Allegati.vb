@@ -81,9 +81,9 @@ Public Class Allegati
     Controls.Add(btnAggiungi)
     btnRimuovi.IndiceDescrizione = 817
     Controls.Add(btnRimuovi)
-    btnOK.IndiceDescrizione = 17
+    btnOK.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
     Controls.Add(btnOK)
-    btnAnnulla.IndiceDescrizione = 9
+    btnAnnulla.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
     Controls.Add(btnAnnulla)
 
     ConfiguraOggetti()

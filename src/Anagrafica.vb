@@ -111,7 +111,7 @@ Public Class Anagrafica
     ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
 
     ' Title combines two language texts with the application version.
-    Text = ConfigurazioniSoftware.DescrizioniInLingua(777) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(1) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
+    Text = ConfigurazioniSoftware.DescrizioniInLingua(777) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Versione) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
 
     '--- Assegnazione della classe di gestione dell'archivio.
     GestioneDipendenti.ConfigurazioniSoftware = ConfigurazioniSoftware
@@ -383,7 +383,7 @@ Public Class Anagrafica
     Controls.Add(cmbCommesseMuovi)
 
     With btnAnnulla
-      .IndiceDescrizione = 9
+      .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
       .PosizioneRiga = txtNote.PosizioneRiga + 1
     End With
     Controls.Add(btnAnnulla)

@@ -14,7 +14,7 @@ Public Class Stampe
     Private ReadOnly cmbOrdinamento As New MyComboBox(1)
     Private ReadOnly btnOK As New MyButton(1)
     Private ReadOnly btnAnnulla As New MyButton(1)
-    Private _OutputStampa As Reports.ReportConfig_New.valTipoDiStampa = 0
+    Private _OutputStampa As Reports.ReportConfig_New.valTipoDiStampa = Reports.ReportConfig_New.valTipoDiStampa.Viewer
 
     Public Sub New()
 
@@ -43,9 +43,9 @@ Public Class Stampe
 
         ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
 
-        ' The title joins localized text 804 with text 1 and the application version in
-        ' parentheses.
-        Text = ConfigurazioniSoftware.DescrizioniInLingua(804) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(1) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
+        ' The title joins localized text 804 with the version text and the application
+        ' version in parentheses.
+        Text = ConfigurazioniSoftware.DescrizioniInLingua(804) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Versione) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
 
 
         With optAll
@@ -135,10 +135,10 @@ Public Class Stampe
             .SelectedIndex = 0
         End With
 
-        btnOK.IndiceDescrizione = 17
+        btnOK.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
         Controls.Add(btnOK)
 
-        btnAnnulla.IndiceDescrizione = 9
+        btnAnnulla.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
         Controls.Add(btnAnnulla)
 
         ConfiguraOggetti()
@@ -367,8 +367,8 @@ Public Class Stampe
             Return _OutputStampa
         End Get
         Set(ByVal value As Reports.ReportConfig_New.valTipoDiStampa)
-            ' The value is passed to the report as its print type when OK is pressed; 0 is used if
-            ' it is never set.
+            ' The value is passed to the report as its print type when OK is pressed; Viewer is used
+            ' if it is never set.
             If value <> _OutputStampa Then _OutputStampa = value
         End Set
     End Property
