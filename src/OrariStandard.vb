@@ -306,7 +306,6 @@ Partial Public Class OrariStandard
 		With tlbBtnHelp
 			.ToolTipText &= " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
 		End With
-		Dim oLabel As Configurazioni.MyLabel
 		With gridGestione
 			' The grid is widened by 20 scaled units, for example 30 pixels with a factor of 1.5.
 			.Width = .Width + CInt(20 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo)
@@ -316,8 +315,7 @@ Partial Public Class OrariStandard
 			btnOK.Left = btnAnnulla.Left - btnOK.Width - 30 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
 			Me.Width = btnAnnulla.Left + btnAnnulla.Width + 20 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
 			Me.Height = btnAnnulla.Top + btnAnnulla.Height + 45 * ConfigurazioniSoftware.Constants.Screen.Height_FattoreMoltiplicativo
-			oLabel = lblDescrizione
-			With oLabel
+			With lblDescrizione
 				.Text = Descrizione
 				.Left = gridGestione.Left
 				.Width = gridGestione.Width

@@ -219,7 +219,6 @@ Public Class Stampe
         Dim Campo As Reports.clsCampoReport
 
         Campo = New Reports.clsCampoReport
-        Campo = New Reports.clsCampoReport
         Campo.Tipo = Reports.TipoCampoReport.Descrizione
         Campo.LabelIndex = 785
         Campi.Add(Campo)
