@@ -139,7 +139,7 @@ Partial Public Class OrariStandard
 			.Add("Giorno", GetType(Integer))
 			.Add("GiornoDescrizione", GetType(String))
 		End With
-		Dim colGridGestione As Integer
+		Dim intNrSplit As Integer
 		Dim colOrario As Configurazioni.MyDataGridNumericColumn
 		Dim colMinuto As Configurazioni.MyDataGridNumericColumn
 		Dim colOrarioCollection As New List(Of Configurazioni.MyDataGridNumericColumn)
@@ -151,18 +151,18 @@ Partial Public Class OrariStandard
 		' Each entry in collGiorni becomes one row. Giorno receives the text Stringa_Destra takes
 		' from the key, and Option Strict Off converts it into the integer column, so that text
 		' must be numeric.
-		For Each myDictionary As KeyValuePair(Of String, String) In ConfigurazioniSoftware.collGiorni
+		For Each myGiorno As KeyValuePair(Of String, String) In ConfigurazioniSoftware.collGiorni
 			With dtGestione
 				Dim oNewRow As DataRow = .Rows.Add
-				oNewRow("Giorno") = FunzioniStringhe.Stringa_Destra(myDictionary.Key, 1)
-				oNewRow("GiornoDescrizione") = myDictionary.Value
+				oNewRow("Giorno") = FunzioniStringhe.Stringa_Destra(myGiorno.Key, 1)
+				oNewRow("GiornoDescrizione") = myGiorno.Value
 			End With
 		Next
-		colGridGestione = 0
+		intNrSplit = 0
 		' Split 0 holds only the locked day description column. Every qualifying slot later gets
 		' its own split.
-		gridGestione.InsertHorizontalSplit(colGridGestione)
-		gridGestione.Splits(colGridGestione).Caption = ConfigurazioniSoftware.DescrizioniInLingua(69)
+		gridGestione.InsertHorizontalSplit(intNrSplit)
+		gridGestione.Splits(intNrSplit).Caption = ConfigurazioniSoftware.DescrizioniInLingua(69)
 		For Each orarioconfigurazioneclass As Configurazioni.OrarioConfigurazioneClass In GestioneOrariConfigurazione.Load("", False, False, False, False)
 			' A slot gets columns only when it has a default, has no per-day definition, and its
 			' code is in OrariValidi.
@@ -202,7 +202,7 @@ Partial Public Class OrariStandard
 					' Points at the split that is inserted just below after the counter is
 					' incremented, so the first slot's pair goes to split 1, the second slot's to
 					' split 2, and so on.
-					.Split = colGridGestione + 1
+					.Split = intNrSplit + 1
 
 				End With
 				colOrarioCollection.Add(colOrario)
@@ -212,14 +212,14 @@ Partial Public Class OrariStandard
                     .DataField = "Minuti_" & orarioconfigurazioneclass.Codice.ToString.TrimEnd
 					.Definisci_Limiti(59, 0, 0)
 					.Width = colOrario.Width
-					.Split = colGridGestione + 1
+					.Split = intNrSplit + 1
 				End With
 				colMinutoCollection.Add(colMinuto)
-				colGridGestione = colGridGestione + 1
+				intNrSplit = intNrSplit + 1
 				With gridGestione
-					.InsertHorizontalSplit(colGridGestione)
-					.Splits(colGridGestione).CaptionStyle.HorizontalAlignment = C1.Win.C1TrueDBGrid.AlignHorzEnum.Center
-					.Splits(colGridGestione).Caption = orarioconfigurazioneclass.Descrizione
+					.InsertHorizontalSplit(intNrSplit)
+					.Splits(intNrSplit).CaptionStyle.HorizontalAlignment = C1.Win.C1TrueDBGrid.AlignHorzEnum.Center
+					.Splits(intNrSplit).Caption = orarioconfigurazioneclass.Descrizione
 				End With
 			End If
 		Next
